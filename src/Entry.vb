@@ -1,0 +1,21 @@
+Public Class Entry
+
+    <STAThread()> _
+    Public Shared Sub Main()
+        System.Windows.Forms.Application.EnableVisualStyles()
+        System.Windows.Forms.Application.SetCompatibleTextRenderingDefault(False)
+
+
+        Dim form As New Form1
+        If (form.ShowDialog() = DialogResult.Cancel) Then
+            Return
+        End If
+        ' Form2 is shown only after Form1 closes with a result other than Cancel.
+        Dim form2 As New Form2
+        If (form2.ShowDialog() = DialogResult.Cancel) Then
+            Return
+        End If
+
+    End Sub
+
+End Class
