@@ -27,7 +27,7 @@ Public NotInheritable Class JallevexException
         TranslateMessage(Me, [params])
     End Sub
 
-    Public Sub New(errMsg As String, [params] As String(), innerException As Exception)
+    Public Sub New(errMsg As String, Optional [params] As String() = Nothing, Optional innerException As Exception = Nothing)
         MyBase.New(errMsg, innerException)
         _type = ExceptionTypeEnum.Critical
         TranslateMessage(Me, [params])

@@ -58,7 +58,7 @@ Public Class Script
         Dim ret As Integer = 1
 
         Dim ss = ReadScript(file)
-        For Each sql In ss
+        For Each sql As String In ss
             ex = Nothing
             Try
                 RuntimeProps.db.SQLExecNQ(sql)
