@@ -63,14 +63,27 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub GoingOnUsesTheChosenDatabaseAndTheProgramFolder()
+    Public Sub GoingOnOpensTheScriptsOnTheChosenDatabaseAndTheProgramFolder()
         Dim s As New StandIn("alfa", "beta")
-        Using form As Form1 = SignIn(s, StandIn.Password, False)
-            form.cboDB.SelectedIndex = 1
-            form.txtFolder.Text = ""
-            form.btnOK.PerformClick()
-            Assert.Equal(DialogResult.OK, form.DialogResult)
+        Dim opened As Form2 = Nothing
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   Dim first As Form1 = Application.OpenForms.OfType(Of Form1)().FirstOrDefault()
+                                   If first IsNot Nothing AndAlso first.btnLogin.Enabled Then
+                                       SignIn(first, s, StandIn.Password, False)
+                                       first.cboDB.SelectedIndex = 1
+                                       first.txtFolder.Text = ""
+                                       first.btnOK.PerformClick()
+                                   End If
+                                   opened = Application.OpenForms.OfType(Of Form2)().FirstOrDefault()
+                                   If opened Is Nothing Then Return
+                                   t.Stop()
+                                   opened.btnEnd.PerformClick()
+                               End Sub
+            t.Start()
+            Entry.Main()
         End Using
+        Assert.NotNull(opened)
         Assert.Equal("beta", RuntimeProps.dbName)
         Assert.Equal(Application.StartupPath, RuntimeProps.folder)
         Assert.Equal("beta", RuntimeProps.db.DBNameInUse)
@@ -100,6 +113,11 @@ Public Class FormTests
     Private Shared Function SignIn(s As StandIn, password As String, supportedOnly As Boolean) As Form1
         Dim form As New Form1()
         form.Show()
+        SignIn(form, s, password, supportedOnly)
+        Return form
+    End Function
+
+    Private Shared Sub SignIn(form As Form1, s As StandIn, password As String, supportedOnly As Boolean)
         form.txtServer.Text = s.Address
         form.chckWinAuth.Checked = False
         form.txtUser.Text = StandIn.User
@@ -114,8 +132,7 @@ Public Class FormTests
             t.Start()
             form.btnLogin.PerformClick()
         End Using
-        Return form
-    End Function
+    End Sub
 
     ' Presses "...", picks the first folder under Desktop in the dialog (the home folder), and
     ' presses OK or Cancel.
