@@ -28,7 +28,8 @@ Public Class DbTests
     Public Sub ConnectionsAreClonedSwitchedAndClosed()
         Dim s As New StandIn("alfa")
         Dim db As Db = s.Open()
-        Assert.Equal("SqlException", Assert.ThrowsAny(Of Exception)(Function() Db.OpenConnection(New ConnectionString(s.Address, "", "master", False, StandIn.User, "spatne"), 1)).GetType().Name)
+        Dim failed As Exception = Assert.ThrowsAny(Of Exception)(Function() Db.OpenConnection(New ConnectionString(s.Address, "", "master", False, StandIn.User, "spatne"), 1))
+        Assert.StartsWith("Login failed for user 'sa'.", failed.Message)
         db.DBNameInUse = "alfa"
         Assert.Equal("alfa", db.DBNameInUse)
         Dim clone As Db = db.CloneConnection()

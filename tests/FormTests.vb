@@ -1,5 +1,3 @@
-Imports AplikaceSkriptu.MSSQL
-
 Public Class FormTests
     <Fact>
     Public Sub ProgramStartsWithSignInAndKonecEndsIt()
