@@ -182,7 +182,8 @@ Public Class SqlSession
         Return 0
     End Function
 
-    ' Whether keyword up starts a new statement after one of kind (T-SQL needs no ";").
+    ' Whether keyword up starts a new statement after one of kind (T-SQL needs no ";"). Only the
+    ' kinds before IF in Keywords end that way; the others, and SQLite's own, end at ";".
     Private Shared Function StartsNext(kind As String, up As String, prev As String, ByRef seenSet As Boolean, ByRef seenSelect As Boolean) As Boolean
         If Array.IndexOf(Keywords, kind) < 0 OrElse Array.IndexOf(Keywords, kind) >= 9 Then Return False
         Select Case up
