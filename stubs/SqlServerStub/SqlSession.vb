@@ -63,7 +63,6 @@ Public Class SqlSession
 
     Public Sub Use(name As String)
         Dim found As String = FindDb(name)
-        If found Is Nothing Then Throw New SqlError(911, "Database '" & name & "' does not exist. Make sure that the name is entered correctly.")
         Dim conn As New SqliteConnection("Data Source=" & DbFile(found))
         conn.Open()
         Close()
@@ -90,12 +89,13 @@ Public Class SqlSession
         w.U8(&HE3) : w.U16(3) : w.U8(18) : w.U8(0) : w.U8(0)
     End Sub
 
+    ' The database's own name, whatever the case of name; an unknown one is error 911.
     Private Function FindDb(name As String) As String
         If String.Equals(name, "master", StringComparison.OrdinalIgnoreCase) Then Return "master"
         For Each f As String In Directory.GetFiles(_folder, "*.db")
             If String.Equals(Path.GetFileNameWithoutExtension(f), name, StringComparison.OrdinalIgnoreCase) Then Return Path.GetFileNameWithoutExtension(f)
         Next
-        Return Nothing
+        Throw New SqlError(911, "Database '" & name & "' does not exist. Make sure that the name is entered correctly.")
     End Function
 
     Private Function DbFile(name As String) As String
@@ -392,7 +392,8 @@ Public Class SqlSession
             Dim files As String() = Directory.GetFiles(_folder, "*.db")
             Array.Sort(files, StringComparer.OrdinalIgnoreCase)
             For Each f As String In files
-                If FindDb(Path.GetFileNameWithoutExtension(f)) <> "master" Then names.Add(Path.GetFileNameWithoutExtension(f))
+                Dim file As String = Path.GetFileNameWithoutExtension(f)
+                If Not String.Equals(file, "master", StringComparison.OrdinalIgnoreCase) Then names.Add(file)
             Next
             For Each n As String In names
                 Using cmd As New SqliteCommand("insert into temp.sysdatabases (name) values (@name)", _conn)
@@ -405,7 +406,6 @@ Public Class SqlSession
         Dim schema As String = "main"
         If Not String.Equals(db, Database, StringComparison.OrdinalIgnoreCase) Then
             Dim found As String = FindDb(db)
-            If found Is Nothing Then Throw New SqlError(911, "Database '" & db & "' does not exist. Make sure that the name is entered correctly.")
             schema = Quote(found)
             If Not _attached.Contains(found) Then
                 Using cmd As New SqliteCommand("attach database @file as " & schema, _conn)
