@@ -10,6 +10,7 @@ Public Class Form2
             Dim grp = lv.Groups.Add(folder, IO.Path.GetFileName(folder))
 
             Dim files = IO.Directory.GetFiles(folder)
+            Array.Sort(files)
             For Each filename In files
                 If IO.Path.GetExtension(filename) <> ".sql" Then
                     Continue For

@@ -90,7 +90,7 @@ Public Class FormTests
     <Fact>
     Public Sub ScriptsAreListedByNumberedFolderAndKonecCloses()
         Dim dir As String = StandIn.NewFolder()
-        For Each f As String In {"10_c/z.sql", "02_b/b.sql", "02_b/readme.txt", "01_a/a.sql", "notes/n.sql", "1_x/x.sql"}
+        For Each f As String In {"10_c/z.sql", "02_b/b.sql", "02_b/readme.txt", "01_a/01_tabulka.sql", "01_a/02_data.sql", "01_a/03_index.sql", "notes/n.sql", "1_x/x.sql"}
             Directory.CreateDirectory(Path.Combine(dir, Path.GetDirectoryName(f)))
             File.WriteAllText(Path.Combine(dir, f), "select 1")
         Next
@@ -101,7 +101,7 @@ Public Class FormTests
         form.Show()
         Assert.Equal({"01_a", "02_b", "10_c"}, form.lv.Groups.Cast(Of ListViewGroup)().Select(Function(g) g.Header))
         Dim items As ListViewItem() = form.lv.Items.Cast(Of ListViewItem)().ToArray()
-        Assert.Equal({"a.sql", "b.sql", "z.sql"}, items.Select(Function(i) i.Text))
+        Assert.Equal({"01_tabulka.sql", "02_data.sql", "03_index.sql", "b.sql", "z.sql"}, items.Select(Function(i) i.Text))
         Assert.All(items, Sub(i) Assert.True(i.Checked AndAlso i.SubItems.Count = 2))
         form.btnEnd.PerformClick()
         Assert.True(form.IsDisposed)
