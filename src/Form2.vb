@@ -12,7 +12,7 @@ Public Class Form2
             Dim files = IO.Directory.GetFiles(folder)
             Array.Sort(files)
             For Each filename In files
-                If IO.Path.GetExtension(filename) <> ".sql" Then
+                If Not IO.Path.GetExtension(filename).Equals(".sql", StringComparison.OrdinalIgnoreCase) Then
                     Continue For
                 End If
 

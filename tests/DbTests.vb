@@ -92,6 +92,8 @@ Public Class DbTests
         Assert.Equal("SE01031L_SQL_RAW_INSERT_NULLPARAM", key(Sub() db.SQLRawInsert("osoba", Nothing, {"Jan"}, Nothing)))
         Assert.Equal("SE01032L_SQL_RAW_INSERT_DIFFPARAMCOUNT", key(Sub() db.SQLRawInsert("osoba", {"jmeno"}, {"Jan", "Eva"}, Nothing)))
         Assert.Equal("SE01033L_SQL_RAW_INSERT_RELOADCOUNT", key(Sub() db.SQLRawInsert("osoba", {"jmeno"}, {"Jan"}, {"jmeno"})))
+        ' SqlClient can't map an unsigned value, and that error reaches the caller.
+        Assert.IsType(Of ArgumentException)(Record.Exception(Sub() db.SQLRawInsert("osoba", {"jmeno"}, {5UI}, Nothing)))
         Assert.Equal("SE01021L_SQL_RAW_UPDATE_NULLPARAM", key(Sub() db.SQLRawUpdate("osoba", Guid.Empty, {"jmeno"}, Nothing)))
         Assert.Equal("SE01022L_SQL_RAW_UPDATE_DIFFPARAMCOUNT", key(Sub() db.SQLRawUpdate("osoba", Guid.Empty, Date.Now, {"jmeno"}, {})))
     End Sub
@@ -106,6 +108,11 @@ Public Class DbTests
         Assert.True(db.WriteEvent(New JallevexException("SE01050E_SQL_SCALAR_ERROR")))
         Dim rows As String() = db.SQLGetDataTable("select Type, EventId, UserId, Message from SystemLog").Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
         Assert.Equal({"0|7|1|start", "1|8|1|Provedení příkazu SQL selhalo.", "2|1050|1|Dotaz na jednu hodnotu selhal."}, rows)
+        ' A clone logs under the same user.
+        Dim clone As Db = db.CloneConnection()
+        clone.DBNameInUse = "alfa"
+        Assert.True(clone.WriteInfo(9, "klon"))
+        Assert.Equal("0|9|1|klon", String.Join("|", db.SQLGetDataTable("select * from SystemLog where EventId = 9").Rows(0).ItemArray))
         ' Logging never throws: a database without SystemLog answers False.
         Assert.False(s.Open("beta").WriteSystemLog(ExceptionTypeEnum.Info, 1, "x"))
     End Sub

@@ -64,6 +64,7 @@ Public Class Db
 			_spid = CInt(SQLExecScalar("select @@spid"))
 		Catch ex As Exception
 			fEx = ex
+			gcn.Close()
 		End Try
 		If Not fEx Is Nothing Then
 			Throw New JallevexException("SE01002E_SQL_READSPID_FAILED",, fEx)
@@ -73,6 +74,7 @@ Public Class Db
 	Public Function CloneConnection() As Db
 		Dim newDB As New Db()
 		newDB._cs = _cs
+		newDB._userId = _userId
 		' Opens a separate session with its own SPID, transactions and isolation level. _cs must
 		' be set, so the source must come from the public OpenConnection.
 		newDB.ConnectToDB(_cs.Value)
@@ -454,7 +456,7 @@ Public Class Db
 		Dim reloadRow As System.Data.DataRow  ' Data Row from DT
 		Dim reloadData() As Object
 		Dim rowId As String
-		Dim sqlEx As JallevexException = Nothing
+		Dim sqlEx As Exception = Nothing
 
 		If columns Is Nothing Or data Is Nothing _
 		 Or tableName Is Nothing Then
@@ -491,12 +493,13 @@ Public Class Db
 
 		' Run the insert
 		Try
-			' SQLExecNQ reports execution errors as JallevexException. That exception is held and
-			' rethrown after the Try.
+			' SQLExecNQ reports execution errors as JallevexException, and a parameter that can't
+			' be built fails with its own exception. Either is held and rethrown after the Try.
 			SQLExecNQ(strSql, vals, isOutput)
 		Catch evEx As JallevexException
 			sqlEx = evEx
 		Catch ex As Exception
+			sqlEx = ex
 		End Try
 
 		If Not sqlEx Is Nothing Then
