@@ -1,4 +1,3 @@
-Imports AplikaceSkriptu.DeclarativeEnums
 Imports System.Resources
 
 ''' <summary>
