@@ -71,7 +71,7 @@ Public NotInheritable Class JallevexException
     End Function
 
     Private Sub TranslateMessage(ex As JallevexException, [params] As String())
-        Dim det As String
+        Dim severity As String
         Dim allMsg As String = My.Resources.ResourceManager.GetString(ex.Message)
         If (allMsg Is Nothing) Then
             allMsg = "MESSAGE NOT FOUND [" & ex.Message & "]"
@@ -87,10 +87,10 @@ Public NotInheritable Class JallevexException
             If (evt.Length = 8) Then
                 ' Non-numeric digits make CShort throw, so the constructor fails.
                 _eventId = CShort(evt.Substring(2, 5))
-                det = evt.Substring(7, 1)
-                Dim ex1 As String = evt.Substring(0, 2)
+                severity = evt.Substring(7, 1)
+                Dim prefix As String = evt.Substring(0, 2)
 
-                Select Case det
+                Select Case severity
                     Case "W"
                         _type = ExceptionTypeEnum.Warning
                     Case "I"
@@ -105,7 +105,7 @@ Public NotInheritable Class JallevexException
                         _type = ExceptionTypeEnum.Security
                 End Select
 
-                If (ex1 = "SE") Then
+                If (prefix = "SE") Then
                     _isSystemException = True
                 End If
             Else
