@@ -91,7 +91,7 @@ Public Class Script
         Dim num As Integer
         Dim folderInfo As String()
 
-        Dim usd As New Generic.List(Of String)
+        Dim orderedFolders As New Generic.List(Of String)
         For Each subFolder In folders
 
             folderInfo = Split(IO.Path.GetFileName(subFolder), "_")
@@ -113,14 +113,14 @@ Public Class Script
         Next
 
         If sortedScripts.Count = 0 Then
-            Return usd
+            Return orderedFolders
         End If
 
         ' Keys come out in ascending order, so 02_x runs before 10_y.
         For Each folder In sortedScripts.Values
-            usd.Add(folder)
+            orderedFolders.Add(folder)
         Next
 
-        Return usd
+        Return orderedFolders
     End Function
 End Class
