@@ -5,7 +5,7 @@ Public Class Form1
         Dim dbName As String
         Dim dtDbs As DataTable
         Dim ex As Exception = Nothing
-        Dim listIGroups As New List(Of DataRow)
+        Dim rowsToDelete As New List(Of DataRow)
 
         ' The sign-in fields are re-enabled only when the connection fails, so a successful
         ' sign-in cannot be repeated.
@@ -56,19 +56,19 @@ Public Class Form1
                     ' A database whose check throws, for example because the login cannot open it,
                     ' is treated like one without the table and dropped.
                     If ex IsNot Nothing OrElse intExists = 0 Then
-                        listIGroups.Add(dtDbs.Rows(idx))
+                        rowsToDelete.Add(dtDbs.Rows(idx))
                     End If
                 End If
             Next
 
             ' Rows are deleted only after the index loop, and AcceptChanges then removes them, so
             ' the count below counts only the remaining databases.
-            If listIGroups.Count > 0 Then
-                For Each row As DataRow In listIGroups
+            If rowsToDelete.Count > 0 Then
+                For Each row As DataRow In rowsToDelete
                     row.Delete()
                 Next
                 dtDbs.AcceptChanges()
-                listIGroups.Clear()
+                rowsToDelete.Clear()
             End If
 
             If dtDbs.Rows.Count > 0 Then
