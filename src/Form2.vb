@@ -38,7 +38,7 @@ Public Class Form2
             ' empty.
             Dim res As String = ""
             Dim file As String = lvi.Tag(0)
-            Dim stav As Integer = Script.ApplyScript(file, res)
+            Script.ApplyScript(file, res)
 
             lvi.SubItems(1).Text = res
 

@@ -57,8 +57,7 @@ Public Class Script
         Dim partNo As Integer = 1
         Dim ret As Integer = 1
 
-        Dim ss = ReadScript(file)
-        For Each sql As String In ss
+        For Each sql As String In ReadScript(file)
             ex = Nothing
             Try
                 RuntimeProps.db.SQLExecNQ(sql)

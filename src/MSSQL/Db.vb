@@ -447,7 +447,6 @@ Public Class Db
 		' any error during insert/update
 		' ****************************************************************
 		Dim dataAdapter As SqlDataAdapter    ' Database Adaptor
-		Dim fEx As Exception = Nothing      ' Runtime exception object
 		Dim strColumnSql As String          ' String of columns
 		Dim strValues As String             ' String of values to insert
 		Dim strSql As String               ' SQL to be executed
