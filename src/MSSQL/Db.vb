@@ -495,8 +495,6 @@ Public Class Db
 			' SQLExecNQ reports execution errors as JallevexException, and a parameter that can't
 			' be built fails with its own exception. Either is held and rethrown after the Try.
 			SQLExecNQ(strSql, vals, isOutput)
-		Catch evEx As JallevexException
-			sqlEx = evEx
 		Catch ex As Exception
 			sqlEx = ex
 		End Try
